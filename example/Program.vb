@@ -4,8 +4,9 @@ Module Program
     WithEvents CallBack As New ComComponent.VB6_CallBack
 
     Sub Main(ByVal args As String())
-        Listener.Hello(String.Join(" ", args))
-        CallBack.Message(String.Join(" ", args))
+        Dim text = String.Join(" ", args)
+        Listener.Hello(text)
+        CallBack.Message(text)
         CallBack.Message1()
         Listener.Start()
         Console.ReadLine()
