@@ -8,7 +8,7 @@ Imports System.IO
 <ComClass("6372182F-800A-4BFF-A2AC-2994EA24BF99", "B59CCCFB-0F42-4205-8826-676536E931B3", "849AEA57-4378-4A54-B06F-7A7F585906E8")> _
 Public Class NET_Listener
     Public Event MyEvent As EventHandler
-    Dim ValidIP As Regex = New Regex("[1-2]\d{1,2}\.[1-2]?\d{1,2}\.[1-2]?\d{1,2}\.[1-2]?\d{1,2}")
+    Dim ValidIP As Regex = New Regex("^[1-2]?\d{1,2}\.[1-2]?\d{1,2}\.[1-2]?\d{1,2}\.[1-2]?\d{1,2}$")
     Dim NewThread As Thread
     Dim ClientIP As IPAddress
     Dim Listener As TcpListener
@@ -35,7 +35,7 @@ Public Class NET_Listener
                            vbCrLf & "Нет ключей - """ & "IP" & """ или """ & "PORT" & """ ")
                 Else
                     ' Val reads leading digits only, so "8080x" gives port 8080.
-                    If ValidIP.IsMatch(Config("IP")) And Val(Config("PORT")) < 65535 Then
+                    If ValidIP.IsMatch(Config("IP")) And Val(Config("PORT")) <= 65535 Then
                         NewThread = New Thread(AddressOf TCP_Listener)
                         NewThread.Start()
                     Else

@@ -65,18 +65,18 @@ Public Class ComComponentTests
     End Sub
 
     <Theory>
-    <InlineData("<add key='IP' value='127.0.0.1'/>", Port, "Нет ключей")>
-    <InlineData("<add key='IP' value='0.0.0.0'/><add key='PORT' value='8087'/>", Port, "Неверно заданы ключи")>
-    <InlineData("<add key='IP' value='127.0.0.1'/><add key='PORT' value='65535'/>", 65535, "Неверно заданы ключи")>
-    <InlineData(Nothing, Port, "Нет файла конфигурации")>
-    Public Sub Start_RefusesBadConfig(ByVal settings As String, ByVal onPort As Integer, ByVal expected As String)
+    <InlineData("<add key='IP' value='127.0.0.1'/>", "Нет ключей")>
+    <InlineData("<add key='IP' value='127.0.0.1x'/><add key='PORT' value='8087'/>", "Неверно заданы ключи")>
+    <InlineData("<add key='IP' value='127.0.0.1'/><add key='PORT' value='65536'/>", "Неверно заданы ключи")>
+    <InlineData(Nothing, "Нет файла конфигурации")>
+    Public Sub Start_RefusesBadConfig(ByVal settings As String, ByVal expected As String)
         Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         If settings IsNot Nothing Then IO.File.WriteAllText(file, "<configuration><appSettings>" & settings & "</appSettings></configuration>")
         Dim setup As New AppDomainSetup() With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = file}
         Dim domain = AppDomain.CreateDomain("config", Nothing, setup)
         domain.DoCallBack(AddressOf StartInDomain)
         Assert.Contains(expected, domain.GetData("box"))
-        Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", onPort))
+        Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", Port))
         AppDomain.Unload(domain)
         IO.File.Delete(file)
     End Sub
