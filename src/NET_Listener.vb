@@ -35,7 +35,7 @@ Public Class NET_Listener
                            vbCrLf & "Нет ключей - """ & "IP" & """ или """ & "PORT" & """ ")
                 Else
                     ' Val reads leading digits only, so "8080x" gives port 8080.
-                    If ValidIP.IsMatch(Config("IP")) And Val(Config("PORT")) <= 65535 Then
+                    If ValidIP.IsMatch(Config("IP")) And Val(Config("PORT")) <= IPEndPoint.MaxPort Then
                         NewThread = New Thread(AddressOf TCP_Listener)
                         NewThread.Start()
                     Else
