@@ -10,7 +10,7 @@ Public Class NET_Listener
     Public Event MyEvent As EventHandler
     Dim ValidIP As Regex = New Regex("^[1-2]?\d{1,2}\.[1-2]?\d{1,2}\.[1-2]?\d{1,2}\.[1-2]?\d{1,2}$")
     Dim NewThread As Thread
-    Dim ClientIP As IPAddress
+    Dim LocalIP As IPAddress
     Dim Listener As TcpListener
     Dim BinReader As BinaryReader
     Dim TCPClient As TcpClient
@@ -63,8 +63,8 @@ Public Class NET_Listener
 
     Private Sub TCP_Listener()
         Try
-            ClientIP = IPAddress.Parse(Config("IP"))
-            Listener = New TcpListener(ClientIP, Val(Config("PORT")))
+            LocalIP = IPAddress.Parse(Config("IP"))
+            Listener = New TcpListener(LocalIP, Val(Config("PORT")))
             Listener.Start()
             ' Only one client is served. Afterwards NewThread stays set, so Start does nothing
             ' until Abort clears it.
