@@ -4,12 +4,12 @@ Imports System.Threading
 Public Class VB6_CallBack
 
     Public Event MyEvent(ByVal sender As Object, ByVal e As EventArgs)
-    Private Timer As DateTime = Nothing
+    Private CreationTime As DateTime = Nothing
     Sub New()
-        Timer = DateTime.Now
+        CreationTime = DateTime.Now
     End Sub
     Public Function Message(ByVal b As String)
-        MsgBox(b & vbCrLf & Timer)
+        MsgBox(b & vbCrLf & CreationTime)
     End Function
 
     Public Function Message1()
@@ -23,6 +23,6 @@ Public Class VB6_CallBack
         ' the box.
         MsgBox("Привет из нового потока " & AppDomain.GetCurrentThreadId.ToString & ". Press any key чтобы передать событие в VB")
         'вызываем событие
-        RaiseEvent MyEvent(Timer, EventArgs.Empty) 'отправляет событие, отправитель - время создания объекта
+        RaiseEvent MyEvent(CreationTime, EventArgs.Empty) 'отправляет событие, отправитель - время создания объекта
     End Sub
 End Class
